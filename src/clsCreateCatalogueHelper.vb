@@ -92,7 +92,7 @@ Partial Public Class clsCreateCatalogueHelper
         Else
             ' An empty node payload ends the whole process with exit code 0 instead of sending a
             ' message.
-            Environment.Exit(0)
+            System.Environment.Exit(0)
         End If
 
     End Sub

@@ -10,17 +10,12 @@ Module modAssemby
 
         ' Never throws. Failures return Nothing with the exception message in errortext, and
         ' success clears errortext.
-        Dim typ As Type
         Dim myComObj As Object
 
         myComObj = Nothing
         Try
-            ' An unregistered ProgID yields Nothing, which makes CreateInstance throw into the
-            ' catch below.
-            typ = Type.GetTypeFromProgID(classname)
-
-            'create instance
-            myComObj = Activator.CreateInstance(typ)
+            ' An unregistered ProgID makes CreateObject throw into the catch below.
+            myComObj = CreateObject(classname)
             errortext = ""
 
         Catch ex As Exception
