@@ -30,7 +30,7 @@ Namespace StubDtms
             Dim progid As String = CType(Attribute.GetCustomAttribute(Me.GetType(), GetType(ProgIdAttribute)), ProgIdAttribute).Value
             Dim file As String = IO.Path.Combine(IO.Path.GetDirectoryName(registry), clsInifile.GetSettingIni(registry, progid, "Information", ""))
             If Not IO.File.Exists(file) Then
-                CType(m_Container, IDtmEvents).OnErrorMessage(m_SystemTag, "Information document not found: " & file)
+                CType(m_Container, IDtmEvents).OnErrorMessage(m_SystemTag, "Information document not found:" & vbLf & file)
                 Return ""
             End If
             Return IO.File.ReadAllText(file)
