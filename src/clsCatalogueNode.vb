@@ -126,6 +126,7 @@ Public Class clsCatalogueNode
         m_DeviceVariants = New clsDeviceVariantCollection
         m_DatasetFormats = New clsDatasetFormatCollection
         m_Classifications = New clsClassificationCollection
+        m_IdentInfoCol = New clsCollection
     End Sub
 
     ''' <summary>
@@ -669,9 +670,14 @@ Public Class clsCatalogueNode
             reader.GetValue(CCAT_DESCRIPTION, m_Description, "")
             reader.GetValue(CCAT_DEVICETYPEID, m_DeviceTypeid, "")
             reader.GetValue(CCAT_GROUP, m_Group, "")
+            ' The node owns its icon and bitmap, so the ones replaced here are disposed.
+            Dim oldicon As System.Drawing.Icon = m_Icon
+            Dim oldbitmap As System.Drawing.Bitmap = m_Bitmap
             reader.GetValue(CCAT_ICON, m_Icon, Nothing)
             reader.GetValue(CCAT_ICONPATH, m_IconPath, "")
             reader.GetValue(CCAT_BITMAP, m_Bitmap, Nothing)
+            If Not oldicon Is Nothing Then oldicon.Dispose()
+            If Not oldbitmap Is Nothing Then oldbitmap.Dispose()
             reader.GetValue(CCAT_NAME, m_Name, "")
             reader.GetValue(CCAT_UPLOADDOWNLOAD, m_UploadDownloadFlag, True)
 

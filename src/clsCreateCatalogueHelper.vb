@@ -90,9 +90,8 @@ Partial Public Class clsCreateCatalogueHelper
         If text <> "" Then
             SendText("CATNODE:" & text)
         Else
-            ' An empty node payload ends the whole process with exit code 0 instead of sending a
-            ' message.
-            System.Environment.Exit(0)
+            ' A node whose data could not be written is left out, and the scan goes on.
+            ShowData(PROT_ERROR, "Error adding catalogue node: " & catnode.ProgId, Nothing, Nothing)
         End If
 
     End Sub

@@ -83,7 +83,6 @@ Module modFDT12Utils
                 If protname = "" Then protname = GetSettingIni(PACTware.Path & "\PWFDT.INI", "PROTOCOLLNAMES", prot, "")
                 If protname = "" Then protname = prot
                 protocol = New clsProtocol(prot, protname)
-                protdefs.Add(protocol)
                 communicationType = protxml.GetFirstElement("fdt:CommunicationTypeEntry", busCategories)
                 If Not communicationType Is Nothing Then
                     While Not communicationType Is Nothing

@@ -32,7 +32,7 @@ Public Class CatalogueNodeTests
         Return copy
     End Function
 
-    Private Shared Function BuildNode(Optional ByVal fdtversion As FDT_VERSION = FDT_VERSION.FDT_1_2_1) As clsCatalogueNode
+    Friend Shared Function BuildNode(Optional ByVal fdtversion As FDT_VERSION = FDT_VERSION.FDT_1_2_1) As clsCatalogueNode
         Dim required As New clsProtocolCollection
         required.Add(New clsProtocol("{HART}", "HART"))
         Dim supported As New clsProtocolCollection
@@ -124,6 +124,14 @@ Public Class CatalogueNodeTests
         Assert.Equal("<UNKNOWN>", node.Vendor)
         ' A document without a classification is read as Miscellaneous.
         Assert.Equal(PACTwareEnumDocumentClassification.Miscellaneous, node.Documents.Item(1).Classification)
+    End Sub
+
+    <Fact>
+    Public Sub ANewNodeCanBeSavedBeforeItIsLoaded()
+        Dim node As New clsCatalogueNode
+        node.SetPersistentData(New clsPWBase("frame"), "data")
+
+        Assert.Equal("data", Rebuild(node).GetPersistentData(New clsPWBase("frame")))
     End Sub
 
     <Fact>

@@ -5,9 +5,28 @@ Imports PWDO_FDT12_CatalogScanner
 Imports Xunit
 
 ''' <summary>
-''' What DTMs and COM callers use in-process: the FDT container and clsComStream.
+''' What DTMs and COM callers use in-process: the FDT container, a channel's protocols and
+''' clsComStream.
 ''' </summary>
 Public Class ContainerAndStreamTests
+
+    Private Class Channel
+        Implements Jigfdt.Fdt100.IFdtCommunication
+
+        Public Function GetSupportedProtocols() As String Implements Jigfdt.Fdt100.IFdtCommunication.GetSupportedProtocols
+            Return "<FDT xmlns=""x-schema:DTMProtocolsSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml""><fdt:BusCategories>" &
+                "<fdt:BusCategory busCategory=""a"" busCategoryName=""A""><fdt:CommunicationTypeEntry communicationType=""required""/></fdt:BusCategory>" &
+                "<fdt:BusCategory busCategory=""b"" busCategoryName=""B""><fdt:CommunicationTypeEntry communicationType=""supported""/></fdt:BusCategory>" &
+                "<fdt:BusCategory busCategory=""c"" busCategoryName=""C""/></fdt:BusCategories></FDT>"
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub ChannelProtocolsHoldEachSupportedBusOnce()
+        Dim protocols As PWID.IPACTwareProtocolCollection = modFDT12Utils.GetChannelProtocols(Nothing, New Channel)
+
+        Assert.Equal({"{B}=B", "{C}=C"}, Enumerable.Range(1, protocols.Count).Select(Function(i) protocols.Item(i).Id & "=" & protocols.Item(i).Name))
+    End Sub
 
     <Fact>
     Public Sub PreparedToReleaseDropsTheDtmUnderItsTag()

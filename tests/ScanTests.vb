@@ -70,6 +70,16 @@ Public Class ScanTests
     End Sub
 
     <Fact>
+    Public Sub ANodeWhoseDataCannotBeWrittenDoesNotEndTheScan()
+        Dim node As clsCatalogueNode = CatalogueNodeTests.BuildNode()
+        node.DeviceBitmap.Dispose()
+        Assert.Equal("", node.GetData())
+
+        ' The process goes on to this test's end.
+        Call New clsCreateCatalogueHelper(IntPtr.Zero, "").AddCatalogueNode(node)
+    End Sub
+
+    <Fact>
     Public Sub ErrorsReachTheHost()
         Dim scan As New ScanRun
         scan.Register("StubDtm.Plain", ScanRun.CATID_DTM)
