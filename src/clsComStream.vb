@@ -206,7 +206,7 @@ Public Class clsComStream
   Public Sub AddError(ByVal pszPropName As String, ByVal pExcepInfo As System.Runtime.InteropServices.EXCEPINFO) Implements UCOMIErrorLog.AddError
     ' Errors are only sent to debug output, and the read that reported them still returns
     ' normally.
-    modDebug.ShowData(1, "PropertyBag Reader Error: " & pszPropName & " - " & pExcepInfo.bstrDescription, Nothing, Nothing)
+    modDebug.ShowData(PROT_ERROR, "PropertyBag Reader Error: " & pszPropName & " - " & pExcepInfo.bstrDescription, Nothing, Nothing)
   End Sub
 
 #End Region

@@ -113,7 +113,7 @@ Class clsCreateCatalogueIntern
 
         If path <> "" Then         'if there is no schema info at all,dtm is not in list, no need to check
             If Not Directory.Exists(path) Then
-                ShowData(2, "Protocol " & protid & " Schema Path not found(" & path & ")", Nothing, Nothing)
+                ShowData(PROT_TRACE, "Protocol " & protid & " Schema Path not found(" & path & ")", Nothing, Nothing)
                 path = ""
             End If
         End If
@@ -136,7 +136,7 @@ Class clsCreateCatalogueIntern
                     Directory.CreateDirectory(dstpath)
                 Catch ex As Exception
                     m_Helper.ShowError("General DTM schema update failure (" & ex.Message & ")")
-                    ShowData(1, "General DTM schema update failure (" & ex.Message & ")", Nothing, Nothing)
+                    ShowData(PROT_ERROR, "General DTM schema update failure (" & ex.Message & ")", Nothing, Nothing)
                     m_SchemaUpdateFailure = True
                 End Try
             End If
@@ -183,7 +183,7 @@ Class clsCreateCatalogueIntern
                             System.IO.File.SetAttributes(schedulename, IO.FileAttributes.Normal)
                         Catch ex As Exception
                             m_Helper.ShowError("DTM: " & classname & vbCrLf & vbCrLf & "DTM schema update failure (" & ex.Message & ")")
-                            ShowData(1, "DTM schema update failure (" & ex.Message & ")", Nothing, Nothing)
+                            ShowData(PROT_ERROR, "DTM schema update failure (" & ex.Message & ")", Nothing, Nothing)
                             ' The first copy failure ends both the xml and the xsl pass for this
                             ' schema path. Files already copied stay in place.
                             abortloop = True
@@ -213,7 +213,7 @@ Class clsCreateCatalogueIntern
             ' If IDtmInformation is missing, the empty-info message below is also shown, because
             ' both strings stay empty.
             If Not TypeOf dtm Is IDtmInformation Then
-                ShowData(2, "Dtm does not support IDtmInformation!", Nothing, Nothing)
+                ShowData(PROT_TRACE, "Dtm does not support IDtmInformation!", Nothing, Nothing)
                 b = False
             End If
             If b Then
@@ -222,7 +222,7 @@ Class clsCreateCatalogueIntern
             ' Processing goes on if either the information text or the device type info is
             ' non-empty.
             If information = "" And geraetetypinfo = "" Then
-                ShowData(2, "IDtmInformation failed!(Empty info string returned!)", Nothing, Nothing)
+                ShowData(PROT_TRACE, "IDtmInformation failed!(Empty info string returned!)", Nothing, Nothing)
                 b = False
             End If
 
@@ -721,7 +721,7 @@ Class clsCreateCatalogueIntern
 
             '*** Loop over CatIds
             For i = 1 To appid_collection.Count
-                ShowData(2, "Use CatId: " & appid_collection.Item(i, Nothing), Nothing, Nothing)
+                ShowData(PROT_TRACE, "Use CatId: " & appid_collection.Item(i, Nothing), Nothing, Nothing)
                 progids = catinfo.GetProgIdsOfImplementedCategory(New Guid(CStr(appid_collection.Item(i, Nothing))))
                 ' The progress maximum is set per CatId, so progress starts again for the second
                 ' id.
@@ -748,13 +748,13 @@ Class clsCreateCatalogueIntern
                         If found = "" And Not progid = "" Then
                             donelist.Add(progid, progid, Nothing, Nothing)
 
-                            ShowData(2, "FDT 1.2 DTM: " & progid, Nothing, Nothing)
+                            ShowData(PROT_TRACE, "FDT 1.2 DTM: " & progid, Nothing, Nothing)
                             bdtm = True
                             dtm2 = Nothing
 
                             dtm = LoadDtm(progid, errstr)
                             If dtm Is Nothing Then
-                                ShowData(2, "DTM creation failed!(" & errstr & ")", Nothing, Nothing)
+                                ShowData(PROT_TRACE, "DTM creation failed!(" & errstr & ")", Nothing, Nothing)
                                 bdtm = False
                             End If
 
@@ -778,7 +778,7 @@ Class clsCreateCatalogueIntern
                                     ' A non-empty rw means the call already reported its own error
                                     ' text.
                                     If rw = "" Then
-                                        ShowData(2, "dtm->Environment returned false!", Nothing, Nothing)
+                                        ShowData(PROT_TRACE, "dtm->Environment returned false!", Nothing, Nothing)
                                     End If
                                 End If
                             End If
@@ -786,10 +786,10 @@ Class clsCreateCatalogueIntern
                             If bdtm Then
                                 Try
                                     If AddDtmInformation(dtmxml, dtm, progid, catinfo, CStr(appid_collection.Item(i, Nothing))) = False Then
-                                        ShowData(1, "Error adding DTM: " & progid, Nothing, Nothing)
+                                        ShowData(PROT_ERROR, "Error adding DTM: " & progid, Nothing, Nothing)
                                     End If
                                 Catch ex As Exception
-                                    ShowData(2, "Determine Information failed!(" & ex.Message & ")", Nothing, Nothing)
+                                    ShowData(PROT_TRACE, "Determine Information failed!(" & ex.Message & ")", Nothing, Nothing)
                                     bdtm = False
                                 End Try
                                 ' PrepareToRelease runs even when reading the information threw an
@@ -822,7 +822,7 @@ Class clsCreateCatalogueIntern
             TraceOut(Nothing, Nothing, Nothing)
         Catch e
             ' addinfo names the creation step that was running when the exception was thrown.
-            ShowData(1, CStr("!!!!! Unhandled PACTware Catalog Scanneer Exception !!!!" + vbCrLf + vbCrLf + "METHOD: clsCreateCatalogueIntern->CreateCatalog" + vbCrLf + "ERROR : " + e.ToString() + IIf(addinfo <> "", vbCrLf & "Additional information: " & addinfo, "")), Nothing, Nothing)
+            ShowData(PROT_ERROR, CStr("!!!!! Unhandled PACTware Catalog Scanneer Exception !!!!" + vbCrLf + vbCrLf + "METHOD: clsCreateCatalogueIntern->CreateCatalog" + vbCrLf + "ERROR : " + e.ToString() + IIf(addinfo <> "", vbCrLf & "Additional information: " & addinfo, "")), Nothing, Nothing)
             b = False
         End Try
         ' m_Helper is valid only while a scan runs. The private methods depend on it being set

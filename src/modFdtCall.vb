@@ -65,7 +65,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtm->Config (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         ' TraceFDTOut sits after the Try block in every wrapper, so a caught exception still
@@ -90,7 +90,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtm->Environment (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         TraceFDTOut("IDtm->Environment RETURN: " & rvalue.ToString, node)
@@ -111,7 +111,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtm->GetFunctions (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             ' "" on failure looks the same to the caller as an empty function list. The two cases
             ' are told apart only by errstr.
             rvalue = ""
@@ -134,7 +134,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtm->InitNew (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         TraceFDTOut("IDtm->InitNew RETURN: " & rvalue.ToString, node)
@@ -158,7 +158,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtm->InvokeFunctionRequest (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         TraceFDTOut("IDtm->InvokeFunctionRequest RETURN: " & rvalue.ToString, node)
@@ -178,7 +178,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in Dtm.PrepareToDelete (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         TraceFDTOut("IDtm->PrepareToDelete RETURN: " & rvalue.ToString, node)
@@ -200,7 +200,7 @@ Module modFdtCall
             rvalue = CType(dtm, IDtm).PrepareToRelease()
         Catch ex As System.Exception
             errstr = "Error in Dtm.PrepareToRelease (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         TraceFDTOut("IDtm->PrepareToRelease RETURN: " & rvalue.ToString, node)
@@ -219,7 +219,7 @@ Module modFdtCall
             rvalue = CType(dtm, IDtm).PrepareToReleaseCommunication()
         Catch ex As System.Exception
             errstr = "Error in Dtm.PrepareToReleaseCommunication. (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         TraceFDTOut("IDtm->PrepareToReleaseCommunication RETURN: " & rvalue.ToString, node)
@@ -240,7 +240,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtm->PrivateDialogEnabled (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         TraceFDTOut("IDtm->PrivateDialogEnabled RETURN: " & rvalue.ToString, node)
@@ -259,7 +259,7 @@ Module modFdtCall
             rvalue = CType(dtm, IDtm).ReleaseCommunication()
         Catch ex As System.Exception
             errstr = "Error in Dtm.ReleaseCommunication. (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         TraceFDTOut("IDtm->ReleaseCommunication RETURN: " & rvalue.ToString, node)
@@ -280,7 +280,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtm->SetCommunication (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         TraceFDTOut("IDtm->SetCommunication RETURN: " & rvalue.ToString, node)
@@ -304,7 +304,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Exception in FDT call IDtm->SetLanguage. (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = False
         End Try
         TraceFDTOut("IDtm->SetLanguage RETURN: " & rvalue.ToString, node)
@@ -327,7 +327,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtm2->Environment2 (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         ' The exit trace for this and most wrappers below carries no RETURN value, so the log
@@ -350,7 +350,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtm2->SetSystemGuiLabel (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IDtm2->SetSystemGuiLabel", node)
@@ -375,7 +375,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtmActiveXControl->Init (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IDtmActiveXControl->Init", projnod)
@@ -395,7 +395,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtmActiveXControl->PrepareToRelease (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IDtmActiveXControl->PrepareToRelease", projnod)
@@ -421,7 +421,7 @@ Module modFdtCall
             ' errstr gets only the bare exception message here, while the text passed to ShowData
             ' carries the call name. Callers that display errstr themselves get no call context.
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IDtmActiveXInformation->GetActiveXProgId. (" & errstr & ")", Nothing, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IDtmActiveXInformation->GetActiveXProgId. (" & errstr & ")", Nothing, Nothing)
             installstr = ""
         End Try
         TraceFDTOut("IDtmActiveXInformation->GetActiveXProgId", projnod)
@@ -444,7 +444,7 @@ Module modFdtCall
                 chcol = CType(chobj, IDtmChannel).GetChannels()
             Catch ex As System.Exception
                 errstr = ex.Message
-                ShowData(1, "Exception in FDT call IDtmChannel->GetChannels. (" & errstr & ")", Nothing, Nothing)
+                ShowData(PROT_ERROR, "Exception in FDT call IDtmChannel->GetChannels. (" & errstr & ")", Nothing, Nothing)
                 chcol = Nothing
             End Try
             ' The exit trace stays inside the If so it pairs only with the entry trace above.
@@ -470,7 +470,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtmApplication->StartApplication (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IDtmApplication->StartApplication", projnod)
@@ -493,7 +493,7 @@ Module modFdtCall
 
         Catch ex As System.Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IDtmInformation->GetInformation. (" & errstr & ")", Nothing, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IDtmInformation->GetInformation. (" & errstr & ")", Nothing, Nothing)
             rvalue = ""
         End Try
         TraceFDTOut("IDtmInformation->GetInformation", projnod)
@@ -517,7 +517,7 @@ Module modFdtCall
             rvalue = CType(dtm, IDtmInformation2).GetDeviceIdentificationInformation(request, protid)
         Catch ex As System.Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IDtmInformation2->GetDeviceIdentificiationInformation. (" & errstr & ")", Nothing, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IDtmInformation2->GetDeviceIdentificiationInformation. (" & errstr & ")", Nothing, Nothing)
             rvalue = ""
         End Try
         TraceFDTOut("IDtmInformation2->GetDeviceIdentificiationInformation", projnod)
@@ -603,7 +603,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtmParameter->GetParameters (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = ""
         End Try
         TraceFDTOut("IDtmParameter->GetParameters", projnode)
@@ -625,7 +625,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IDtmParameter->SetParameters (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IDtmParameter->SetParameters", projnode)
@@ -645,7 +645,7 @@ Module modFdtCall
             chcol = CType(chobj, IFdtCommunication).GetSupportedProtocols()
         Catch ex As System.Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IFdtCommunication->GetSupportedProtocols. (" & errstr & ")", Nothing, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IFdtCommunication->GetSupportedProtocols. (" & errstr & ")", Nothing, Nothing)
             ' On failure this returns Nothing, not "", unlike the other string wrappers. Callers
             ' must check for Nothing before using the result.
             chcol = Nothing
@@ -668,7 +668,7 @@ Module modFdtCall
             chpath = CType(chobj, IFdtChannel).GetChannelPath()
         Catch ex As System.Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IFdtChannel->GetChannelPath. (" & errstr & ")", Nothing, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IFdtChannel->GetChannelPath. (" & errstr & ")", Nothing, Nothing)
             ' Like GetSupportedProtocols, a failure returns Nothing rather than "", while a
             ' successful call can still return an empty path.
             chpath = Nothing
@@ -693,7 +693,7 @@ Module modFdtCall
             installstr = CType(chobj, IFdtChannelActiveXInformation).GetChannelActiveXProgId(funccallstr)
         Catch ex As System.Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IFdtChannelActiveXInformation->GetChannelActiveXProgId. (" & errstr & ")", Nothing, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IFdtChannelActiveXInformation->GetChannelActiveXProgId. (" & errstr & ")", Nothing, Nothing)
             installstr = ""
         End Try
         TraceFDTOut("IFdtChannelActiveXInformation->GetChannelActiveXProgId", projnod)
@@ -715,7 +715,7 @@ Module modFdtCall
         Catch ex As System.Exception
             errstr = "Error in IFdtChannelActiveXInformation->GetChannelFunctions (" & ex.Message & ")"
             ' functionstring keeps its initial "" when the call throws, so a failure returns "".
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
         End Try
         TraceFDTOut("IFdtChannelActiveXInformation->GetChannelFunctions", projnod)
         Return functionstring
@@ -738,7 +738,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IFdtChannelActiveXControl->Init (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IFdtChannelActiveXControl->Init", projnod)
@@ -758,7 +758,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IFdtChannelActiveXControl->PrepareToRelease (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IFdtChannelActiveXControl->PrepareToRelease", projnod)
@@ -783,7 +783,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IFdtChannelActiveXControl2->Init2 (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IFdtChannelActiveXControl2->Init2", projnod)
@@ -807,7 +807,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IFdtChannelSubTopology->ValidateRemoveChild (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IFdtChannelSubTopology->ValidateRemoveChild", projnod)
@@ -830,7 +830,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IFdtChannelSubTopology->ValidateAddChild (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IFdtChannelSubTopology->ValidateAddChild", projnod)
@@ -851,7 +851,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IFdtChannelSubTopology->OnAddChild (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
         End Try
         TraceFDTOut("IFdtChannelSubTopology->OnAddChild", projnod)
 
@@ -868,7 +868,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IFdtChannelSubTopology->OnRemoveChild (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
         End Try
         TraceFDTOut("IFdtChannelSubTopology->OnRemoveChild", projnod)
 
@@ -888,7 +888,7 @@ Module modFdtCall
         Catch ex As System.Exception
             errstr = "Error in IFdtChannelSubTopology->ScanRequest (" & ex.Message & ")"
             ' rvalue keeps its initial False when ScanRequest throws.
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
         End Try
         TraceFDTOut("IFdtChannelSubTopology->ScanRequest", projnod)
         Return rvalue
@@ -916,7 +916,7 @@ Module modFdtCall
             End If
         Catch ex As System.Exception
             errstr = "Error in IFdtChannelSubTopology2->SetChildrenAddresses(" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, node)
+            ShowData(PROT_ERROR, errstr, Nothing, node)
             rvalue = ""
         End Try
         modDebug.TraceFDTOut("IFdtChannelSubTopology2->SetChildrenAddresses RETURN: " & rvalue.ToString, TryCast(node, IPACTwareDescriptor))
@@ -937,7 +937,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As System.Exception
             errstr = "Error in IFdtEvents->OnChildParameterChanged (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
         End Try
         TraceFDTOut("IFdtEvents->OnChildParameterChanged", projnod)
 
@@ -961,14 +961,14 @@ Module modFdtCall
                 rvalue = CType(dtm, IDtmApplication).ExitApplication(RemoveBraces(invokeid))
             Catch ex As System.Exception
                 errstr = ex.Message
-                ShowData(1, "Exception in FDT call IDtmApplication->ExitApplication. (" & errstr & ")", Nothing, Nothing)
+                ShowData(PROT_ERROR, "Exception in FDT call IDtmApplication->ExitApplication. (" & errstr & ")", Nothing, Nothing)
                 rvalue = False
             End Try
             ' This trace pairs only with the entry trace inside the same branch. The Else path
             ' neither raises nor lowers the depth.
             TraceFDTOut("IDtmApplication->ExitApplication", projnod)
         Else
-            ShowData(1, "Dtm does not support IDTMApplication", Nothing, Nothing)
+            ShowData(PROT_ERROR, "Dtm does not support IDTMApplication", Nothing, Nothing)
         End If
         Return rvalue
 
@@ -987,7 +987,7 @@ Module modFdtCall
             CType(dtm, IDtmSingleDeviceDataAccess).ItemListRequest(invokeid)
         Catch ex As System.Exception
             errstr = "Error in IDtmSingleDeviceDataAccess->ItemListRequest (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IDtmSingleDeviceDataAccess->ItemListRequest", projnod)
@@ -1010,7 +1010,7 @@ Module modFdtCall
             CType(dtm, IDtmSingleDeviceDataAccess).ReadRequest(invokeid, itemSelectionListXml)
         Catch ex As System.Exception
             errstr = "Error in IDtmSingleDeviceDataAccess->ReadRequest (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IDtmSingleDeviceDataAccess->ReadRequest", projnod)
@@ -1033,7 +1033,7 @@ Module modFdtCall
             rvalue = CType(dtm, IDtmSingleDeviceDataAccess).CancelRequest(invokeid)
         Catch ex As System.Exception
             errstr = "Error in IDtmSingleDeviceDataAccess->CancelRequest (" & ex.Message & ")"
-            ShowData(1, errstr, Nothing, Nothing)
+            ShowData(PROT_ERROR, errstr, Nothing, Nothing)
             rvalue = False
         End Try
         TraceFDTOut("IDtmSingleDeviceDataAccess->CancelRequest", projnod)
