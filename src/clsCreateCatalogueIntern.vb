@@ -290,9 +290,8 @@ Class clsCreateCatalogueIntern
                 bInformation2 = TypeOf dtm Is IDtmInformation2
                 .XmlStream = information
 
-                ' These two CatIds must match the ones registered in CreateCatalogue. They select
-                ' DtmInfo paths; any other id reads BtmInfo paths.
-                If catid = "{036D1490-387B-11D4-86E1-00E0987270B9}" Or catid = "{15E5ED7E-7D14-4E1C-9F83-C5C07730153F}" Then
+                ' The two DTM CatIds select DtmInfo paths; any other id reads BtmInfo paths.
+                If catid = CCATID_DTM Or catid = CCATID_DTM_DOTNET2 Then
                     tag = "x:FDT/x:DtmInfo/x:FDTVersion/"
                 Else
                     tag = "x:FDT/x:BtmInfo/x:FDTVersion/"
@@ -313,7 +312,7 @@ Class clsCreateCatalogueIntern
                     End If
                 End If
 
-                If catid = "{036D1490-387B-11D4-86E1-00E0987270B9}" Or catid = "{15E5ED7E-7D14-4E1C-9F83-C5C07730153F}" Then
+                If catid = CCATID_DTM Or catid = CCATID_DTM_DOTNET2 Then
                     tag = "x:FDT/x:DtmInfo/x:DtmSchemaPaths/x:DtmSchemaPath"
                 Else
                     tag = "x:FDT/x:BtmInfo/x:DtmSchemaPaths/x:DtmSchemaPath"
@@ -326,7 +325,7 @@ Class clsCreateCatalogueIntern
                     CopyXmlSchemas(classname, protid, stemp)
                     devicetypeinformation = .GetNextElement(devicetypeinformation)
                 End While
-                If catid = "{036D1490-387B-11D4-86E1-00E0987270B9}" Or catid = "{15E5ED7E-7D14-4E1C-9F83-C5C07730153F}" Then
+                If catid = CCATID_DTM Or catid = CCATID_DTM_DOTNET2 Then
                     tag = "x:FDT/x:DtmInfo/"
                 Else
                     tag = "x:FDT/x:BtmInfo/"
@@ -337,7 +336,7 @@ Class clsCreateCatalogueIntern
                 ls_hardwarerev = .GetInformation(tag + "fdt:VersionInformation/date", Nothing, "")
 
                 larr_knownappid = catinfo.GetImplementedCategoriesOfProgid(classname)
-                If catid = "{036D1490-387B-11D4-86E1-00E0987270B9}" Or catid = "{15E5ED7E-7D14-4E1C-9F83-C5C07730153F}" Then
+                If catid = CCATID_DTM Or catid = CCATID_DTM_DOTNET2 Then
                     tag = "x:FDT/x:DtmInfo/x:DtmDeviceTypes/fdt:DtmDeviceType"
                 Else
                     tag = "x:FDT/x:BtmInfo/x:BtmBlockTypes/btm:BtmBlockType"
@@ -410,7 +409,7 @@ Class clsCreateCatalogueIntern
                         buscategory = .GetNextElement(buscategory)
                     End While
                     'Backwards compatibility patch
-                    bCommunication = HasFDTCatID(larr_knownappid, New Guid("{036D1494-387B-11D4-86E1-00E0987270B9}"))
+                    bCommunication = HasFDTCatID(larr_knownappid, New Guid(CCATID_COMMUNICATION))
                     If Not bCommunication Then
                         bCommunication = clsInifile.GetSettingIni(modGlobalVariables.PACTware.Path + "\PWFDT.INI", "CATEGORYPATCH", classname, "") = "COMMUNICATION"
                     End If
@@ -716,8 +715,8 @@ Class clsCreateCatalogueIntern
             '**** create CatIds collection ****
             appid_collection = New clsCollection
             donelist = New clsCollection
-            appid_collection.Add("{036D1490-387B-11D4-86E1-00E0987270B9}", Nothing, Nothing, Nothing)
-            appid_collection.Add("{15E5ED7E-7D14-4E1C-9F83-C5C07730153F}", Nothing, Nothing, Nothing)
+            appid_collection.Add(CCATID_DTM, Nothing, Nothing, Nothing)
+            appid_collection.Add(CCATID_DTM_DOTNET2, Nothing, Nothing, Nothing)
 
             '*** Loop over CatIds
             For i = 1 To appid_collection.Count
@@ -764,13 +763,7 @@ Class clsCreateCatalogueIntern
                                     dtm2 = CType(dtm, IDtm2)
                                     ' IDtm2 DTMs get an environment document that declares frame
                                     ' version 1.2.1. Older DTMs get the plain Environment call.
-                                    bdtm = modFdtCall.Environment2(Nothing, dtm2, dummytag, FDTContainer, "<?xml version=""1.0""?>" & vbCrLf & _
-                "<FDT xmlns=""x-schema:DTMEnvironmentSchema.xml"" xmlns:fdtvers=""x-schema:DTMInformationSchema.xml""" & vbCrLf & _
-                "xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:fdtappid=""x-schema:FDTApplicationIdSchema.xml"">" & vbCrLf & _
-                "<FrameVersion>" & vbCrLf & _
-                "<fdtvers:FDTVersion major=""1"" minor=""2"" release=""1"" build=""0"" />" & vbCrLf & _
-                "</FrameVersion>" & vbCrLf & _
-                "</FDT>", rw)
+                                    bdtm = modFdtCall.Environment2(Nothing, dtm2, dummytag, FDTContainer, CFDT_ENVIRONMENT_INSTANCE, rw)
                                 Else
                                     bdtm = modFdtCall.Environment(Nothing, dtm, dummytag, FDTContainer, rw)
                                 End If
