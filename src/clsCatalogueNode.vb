@@ -373,8 +373,7 @@ Public Class clsCatalogueNode
     '###################
     Public ReadOnly Property Group() As String Implements PWID.IPACTwareCatalogueNodeInfo.Group
         Get
-            Dim result As String = ""
-            Return result
+            Return ""
         End Get
     End Property
 
@@ -454,8 +453,7 @@ Public Class clsCatalogueNode
     End Property
     Public ReadOnly Property PrivateNode() As Boolean Implements PWID.IPACTwareCatalogueNodeInfo.PrivateNode
         Get
-            Dim result As Boolean = False
-            Return result
+            Return False
         End Get
     End Property
 

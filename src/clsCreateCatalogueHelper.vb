@@ -24,7 +24,7 @@ Partial Public Class clsCreateCatalogueHelper
         ''' </summary>
         Public Sub Dispose() Implements System.IDisposable.Dispose
             If Me.lpData <> IntPtr.Zero Then
-                Dim ret As IntPtr = LocalFree(Me.lpData)
+                LocalFree(Me.lpData)
                 Me.lpData = IntPtr.Zero
             End If
         End Sub
@@ -85,7 +85,7 @@ Partial Public Class clsCreateCatalogueHelper
     End Sub
 
     Public Sub AddCatalogueNode(ByVal catnode As clsCatalogueNode)
-        Dim text As String = CType(catnode, IPACTwarePersistentData).GetData
+        Dim text As String = catnode.GetData
 
         If text <> "" Then
             SendText("CATNODE:" & text)

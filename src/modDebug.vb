@@ -22,9 +22,7 @@ Friend Module modDebug
     ''' comma, and only that leading part is kept.
     ''' </summary>
     Friend Sub SetDebugState(active As Boolean)
-        Dim tmpass As System.Reflection.Assembly = Assembly.GetCallingAssembly
-
-        m_Name = tmpass.FullName
+        m_Name = Assembly.GetCallingAssembly.FullName
         m_Name = clsStringUtil.NextString(m_Name, ",", "", False)
 
         m_DebugClass = New clsDebug()

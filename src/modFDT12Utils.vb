@@ -60,17 +60,14 @@ Module modFDT12Utils
 
         protdefs = New clsProtocolCollection
 
-        Dim projnod1 As IPACTwareProjectNode = projnod
-        Dim chobj1 As Object = chobj
-        Dim helpString1 As String
-        Dim errortext1 As String
-        'do not change order the order
-        errortext1 = ""
-        helpString1 = GetSupportedProtocols(projnod1, chobj1, errortext1)
+        Dim helpstring As String
+        Dim errortext As String
+        errortext = ""
+        helpstring = GetSupportedProtocols(projnod, chobj, errortext)
 
-        If helpString1 <> "" Then
+        If helpstring <> "" Then
             protxml = New clsXml
-            protxml.XmlStream = helpString1
+            protxml.XmlStream = helpstring
 
             busCategories = protxml.GetFirstElement("x:FDT/fdt:BusCategories/fdt:BusCategory")
             While Not busCategories Is Nothing
@@ -86,9 +83,9 @@ Module modFDT12Utils
                 communicationType = protxml.GetFirstElement("fdt:CommunicationTypeEntry", busCategories)
                 If Not communicationType Is Nothing Then
                     While Not communicationType Is Nothing
-                        ' helpString1 is reused here to hold each communicationType value.
-                        helpString1 = Trim(protxml.GetInformation("communicationType", communicationType, ""))
-                        Select Case helpString1
+                        ' helpstring is reused here to hold each communicationType value.
+                        helpstring = Trim(protxml.GetInformation("communicationType", communicationType, ""))
+                        Select Case helpstring
                             Case "required"
 
                             Case "supported"
@@ -312,19 +309,15 @@ Module modFDT12Utils
 
     'converts id to string
     Public Function GetTag(ByVal id As Long) As String
-        Dim helpstr As String
         ' Str puts a space before non-negative numbers; after Trim, 7 gives "7" and -7 gives "-7".
-        helpstr = Trim(Str(id))
-        Return helpstr
+        Return Trim(Str(id))
     End Function
     'converts string to id
     Public Function GetId(ByVal Tag As String) As Long
 
-        Dim helplng As Long
         ' Val reads only a leading number, e.g. "12abc" gives 12 and "abc" gives 0. A fraction is
-        ' rounded when stored as Long.
-        helplng = Val(Tag)
-        Return helplng
+        ' rounded when returned as Long.
+        Return Val(Tag)
     End Function
 
     'testet on fdt catid
