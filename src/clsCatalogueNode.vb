@@ -261,9 +261,9 @@ Public Class clsCatalogueNode
             ' The sink must also be a descriptor, because its id is the collection key. If it is
             ' not, the conversion throws and the result is False. A sink whose id is already
             ' registered is not added again, and the call still returns True.
-            Dim id As PWID.IPACTwareDescriptor = sink
+            Dim descriptor As PWID.IPACTwareDescriptor = sink
             Try
-                m_CallbackCol.Add(sink, id.id, Nothing, Nothing)
+                m_CallbackCol.Add(sink, descriptor.id, Nothing, Nothing)
             Catch ex As Exception
                 'bereits vorhanden
             End Try
@@ -280,10 +280,10 @@ Public Class clsCatalogueNode
         Dim result As Boolean = False
         Try
             TraceIn(Nothing, Nothing)
-            Dim id As PWID.IPACTwareDescriptor = sink
+            Dim descriptor As PWID.IPACTwareDescriptor = sink
             Try
                 ' Returns False when no sink with this id is registered.
-                m_CallbackCol.Remove(id.id)
+                m_CallbackCol.Remove(descriptor.id)
                 result = True
             Catch ex As Exception
                 'nicht vorhanden
@@ -493,7 +493,7 @@ Public Class clsCatalogueNode
         Dim classification As PWID.IPACTwareClassification
         Dim i As Integer
         Dim identins As clsDeviceIdentification
-        Dim protid As PWID.IPACTwareProtocol
+        Dim protocol As PWID.IPACTwareProtocol
         Dim writer As PWDataWriter
         Dim mstream As System.IO.MemoryStream
         Dim devvar As PWID.IPACTwareDeviceVariant
@@ -524,18 +524,18 @@ Public Class clsCatalogueNode
             writer.AddData(CCAT_UPLOADDOWNLOAD, m_UploadDownloadFlag)
 
             For i = 1 To m_RequiredProtocols.Count
-                protid = m_RequiredProtocols.Item(i)
+                protocol = m_RequiredProtocols.Item(i)
                 ' Str puts a leading space before a positive number and Trim removes it, so entry
                 ' 3 is stored as "RequiredProtocol3". Numbering starts at 1 and has no gaps, which
                 ' the reading loops in SetData rely on.
-                writer.AddData(CCAT_REQPROTOCOL & Trim(Str(i)), protid.Id)
-                writer.AddData(CCAT_REQPROTOCOLNAME & Trim(Str(i)), protid.Name)
+                writer.AddData(CCAT_REQPROTOCOL & Trim(Str(i)), protocol.Id)
+                writer.AddData(CCAT_REQPROTOCOLNAME & Trim(Str(i)), protocol.Name)
             Next
 
             For i = 1 To m_SupportedProtocols.Count
-                protid = m_SupportedProtocols.Item(i)
-                writer.AddData(CCAT_SUPPPROTOCOL & Trim(Str(i)), protid.Id)
-                writer.AddData(CCAT_SUPPPROTOCOLNAME & Trim(Str(i)), protid.Name)
+                protocol = m_SupportedProtocols.Item(i)
+                writer.AddData(CCAT_SUPPPROTOCOL & Trim(Str(i)), protocol.Id)
+                writer.AddData(CCAT_SUPPPROTOCOLNAME & Trim(Str(i)), protocol.Name)
             Next
 
             For i = 1 To m_Documents.Count
@@ -633,7 +633,7 @@ Public Class clsCatalogueNode
 
             Dim sprotid As String = ""
             Dim sprotname As String = ""
-            Dim qdat As Long
+            Dim documentlanguage As Long
 
             Dim sidentificationInformation As String = ""
             Dim sidentificationInformationProtId As String = ""
@@ -729,9 +729,9 @@ Public Class clsCatalogueNode
                     reader.GetValue(CCAT_DOCUMENT_EXEPARAMETER & Trim(Str(i)), sdocument_exeparameter, "")
                     reader.GetValue(CCAT_DOCUMENT_FILE & Trim(Str(i)), sdocument_file, "")
                     reader.GetValue(CCAT_DOCUMENT_HELP & Trim(Str(i)), sdocument_help, "")
-                    reader.GetValue(CCAT_DOCUMENT_LANGUAGEID & Trim(Str(i)), qdat, 0L)
+                    reader.GetValue(CCAT_DOCUMENT_LANGUAGEID & Trim(Str(i)), documentlanguage, 0L)
                     reader.GetValue(CCAT_DOCUMENT_URL & Trim(Str(i)), sdocument_url, "")
-                    tmpDocCol.Add(New clsDocument(docclass, sdocument_exe, sdocument_exeparameter, sdocument_file, sdocument_help, sdocument_label, qdat, sdocument_url))
+                    tmpDocCol.Add(New clsDocument(docclass, sdocument_exe, sdocument_exeparameter, sdocument_file, sdocument_help, sdocument_label, documentlanguage, sdocument_url))
                 End If
                 i = i + 1
             Loop

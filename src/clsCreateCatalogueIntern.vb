@@ -89,8 +89,8 @@ Class clsCreateCatalogueIntern
     Private Sub CopyXmlSchemas(classname As String, protid As String, path As String)
         Dim srcfiles() As String
         Dim bskopieren As Boolean
-        Dim schedulename As String
-        Dim schedulename_orig As String
+        Dim dstfile As String
+        Dim srcfile As String
         Dim abortloop As Boolean
         Dim acl As FileSecurity
         Dim lrb As Integer
@@ -148,19 +148,19 @@ Class clsCreateCatalogueIntern
                     srcfiles = Directory.GetFiles(path, "*.xsl")
                 End If
 
-                For Each schedulename_orig In srcfiles
-                    schedulename = dstpath & clsFile.StripPath(schedulename_orig)
+                For Each srcfile In srcfiles
+                    dstfile = dstpath & clsFile.StripPath(srcfile)
                     ' bskopieren is true only if the destination folder existed beforehand. In a
                     ' newly created folder every file is copied without any version comparison.
                     If bskopieren Then
-                        kopieren = Not clsFile.FileExist(schedulename)
+                        kopieren = Not clsFile.FileExist(dstfile)
                         If Not kopieren Then
                             If lrb = 1 Then
-                                sversion_dst = GetSchemaVersion(schedulename)
-                                sversion_src = GetSchemaVersion(schedulename_orig)
+                                sversion_dst = GetSchemaVersion(dstfile)
+                                sversion_src = GetSchemaVersion(srcfile)
                             Else
-                                sversion_dst = GetXslVersion(schedulename)
-                                sversion_src = GetXslVersion(schedulename_orig)
+                                sversion_dst = GetXslVersion(dstfile)
+                                sversion_src = GetXslVersion(srcfile)
                             End If
 
                             ' Val reads only the leading number, and an empty or missing version
@@ -173,14 +173,14 @@ Class clsCreateCatalogueIntern
                     End If
                     If kopieren Then
                         Try
-                            FileIO.FileSystem.CopyFile(schedulename_orig, schedulename, True)
+                            FileIO.FileSystem.CopyFile(srcfile, dstfile, True)
 
-                            acl = File.GetAccessControl(schedulename)
+                            acl = File.GetAccessControl(dstfile)
                             acl.AddAccessRule(accessRule)
-                            File.SetAccessControl(schedulename, acl)
+                            File.SetAccessControl(dstfile, acl)
                             ' The copy may carry the source's read-only flag. Resetting it to
                             ' Normal keeps the next overwrite with CopyFile from being blocked.
-                            System.IO.File.SetAttributes(schedulename, IO.FileAttributes.Normal)
+                            System.IO.File.SetAttributes(dstfile, IO.FileAttributes.Normal)
                         Catch ex As Exception
                             m_Helper.ShowError("DTM: " & classname & vbCrLf & vbCrLf & "DTM schema update failure (" & ex.Message & ")")
                             ShowData(PROT_ERROR, "DTM schema update failure (" & ex.Message & ")", Nothing, Nothing)
@@ -205,10 +205,10 @@ Class clsCreateCatalogueIntern
     Private Function AddDtmInformation(ByRef xml As clsXml, ByRef dtm As IDtm, ByVal classname As String, ByRef catinfo As PWCategoryInfo.CatInformation, ByRef catid As String) As Boolean
         Dim b As Boolean = True
         Dim information As String
-        Dim geraetetypinfo As String
+        Dim errortext As String
 
         information = ""
-        geraetetypinfo = ""
+        errortext = ""
         With xml
             ' If IDtmInformation is missing, the empty-info message below is also shown, because
             ' both strings stay empty.
@@ -217,18 +217,17 @@ Class clsCreateCatalogueIntern
                 b = False
             End If
             If b Then
-                information = GetInformation(Nothing, dtm, geraetetypinfo)
+                information = GetInformation(Nothing, dtm, errortext)
             End If
-            ' Processing goes on if either the information text or the device type info is
-            ' non-empty.
-            If information = "" And geraetetypinfo = "" Then
+            ' Processing goes on if either the information text or the error text is non-empty.
+            If information = "" And errortext = "" Then
                 ShowData(PROT_TRACE, "IDtmInformation failed!(Empty info string returned!)", Nothing, Nothing)
                 b = False
             End If
 
             If b Then
-                Dim ls_hardwarerev As String
-                Dim ls_firmwarerev As String
+                Dim ls_dtmversiondate As String
+                Dim ls_dtmversion As String
                 Dim ls_classificationId As String
                 Dim ls_classificationDomainId As String
                 Dim larr_knownappid() As System.Guid
@@ -332,8 +331,8 @@ Class clsCreateCatalogueIntern
                 End If
 
                 ' Both values are read once per DTM and shared by all its device types.
-                ls_firmwarerev = .GetInformation(tag + "fdt:VersionInformation/version", Nothing, "")
-                ls_hardwarerev = .GetInformation(tag + "fdt:VersionInformation/date", Nothing, "")
+                ls_dtmversion = .GetInformation(tag + "fdt:VersionInformation/version", Nothing, "")
+                ls_dtmversiondate = .GetInformation(tag + "fdt:VersionInformation/date", Nothing, "")
 
                 larr_knownappid = catinfo.GetImplementedCategoriesOfProgid(classname)
                 If catid = CCATID_DTM Or catid = CCATID_DTM_DOTNET2 Then
@@ -648,7 +647,7 @@ Class clsCreateCatalogueIntern
                                                   "", _
                                                   deviceidentifications, _
                                                   iconpath, _
-                                                  ls_firmwarerev, ls_hardwarerev)
+                                                  ls_dtmversion, ls_dtmversiondate)
 
                     orgsrc = ""
                     m_Helper.AddCatalogueNode(catnode)
@@ -679,7 +678,7 @@ Class clsCreateCatalogueIntern
         Dim dtm As IDtm
         Dim dtm2 As IDtm2
         Dim dummytag As String
-        Dim rw As String
+        Dim environmenterror As String
         Dim dtmfactory As PACTwareHelper.clsDtmFactory
         Dim found As String
         Dim dtmxml As clsXml
@@ -693,7 +692,7 @@ Class clsCreateCatalogueIntern
 
             abort = False
             dummytag = ""
-            rw = ""
+            environmenterror = ""
             errstr = ""
             ' Resume rule: with an empty last ProgID every ProgID is processed. Otherwise ProgIDs
             ' are skipped, across both CatIds, until the stored one is met, and scanning restarts
@@ -763,14 +762,14 @@ Class clsCreateCatalogueIntern
                                     dtm2 = CType(dtm, IDtm2)
                                     ' IDtm2 DTMs get an environment document that declares frame
                                     ' version 1.2.1. Older DTMs get the plain Environment call.
-                                    bdtm = modFdtCall.Environment2(Nothing, dtm2, dummytag, FDTContainer, CFDT_ENVIRONMENT_INSTANCE, rw)
+                                    bdtm = modFdtCall.Environment2(Nothing, dtm2, dummytag, FDTContainer, CFDT_ENVIRONMENT_INSTANCE, environmenterror)
                                 Else
-                                    bdtm = modFdtCall.Environment(Nothing, dtm, dummytag, FDTContainer, rw)
+                                    bdtm = modFdtCall.Environment(Nothing, dtm, dummytag, FDTContainer, environmenterror)
                                 End If
                                 If Not bdtm Then
-                                    ' A non-empty rw means the call already reported its own error
-                                    ' text.
-                                    If rw = "" Then
+                                    ' A non-empty environmenterror means the call already reported
+                                    ' its own error text.
+                                    If environmenterror = "" Then
                                         ShowData(PROT_TRACE, "dtm->Environment returned false!", Nothing, Nothing)
                                     End If
                                 End If
