@@ -227,7 +227,7 @@ Module modFDT12Utils
         End If
         ' Str puts a leading space before non-negative numbers, so Trim is needed; 42 replaces
         ' $(FUNCID) as "42".
-        GetFDTFunctionCall = clsStringUtil.ResolveString(fdtnodefunctioncall, "$(FUNCID)", Trim(Str(id)))
+        GetFDTFunctionCall = clsStringUtil.ResolveString(fdtnodefunctioncall, CFDT_FUNCID_PLACEHOLDER, Trim(Str(id)))
 
     End Function
 

@@ -24,7 +24,7 @@ Friend Module modFDTXmlConstants
     ''' Marks where the function id goes in CFDT_FUNCTIONCALL_INSTANCE. The surrounding quotes are
     ''' already part of the template, so the inserted value must not bring its own.
     ''' </summary>
-    Public Const CFTD_FUNCID_PLACEHOLDER As String = "$(FUNCID)"
+    Public Const CFDT_FUNCID_PLACEHOLDER As String = "$(FUNCID)"
 
     '<?xml version="1.0"?>
     '<FDT xmlns="x-schema:DTMFunctionCallSchema.xml" xmlns:func="x-schema:DTMFunctionsSchema.xml" xmlns:appId="x- schema:FDTApplicationIdSchema.xml" xmlns:ops="x-schema:FDTOperationPhaseSchema.xml">
@@ -33,7 +33,7 @@ Friend Module modFDTXmlConstants
     Public Const CFDT_FUNCTIONCALL_INSTANCE As String = "<?xml version=""1.0""?>" & vbCrLf & _
                                                         "<FDT xmlns=""x-schema:DTMFunctionCallSchema.xml"" xmlns:func=""x-schema:DTMFunctionsSchema.xml""" & vbCrLf & _
                                                         "xmlns:appId=""x-schema:FDTApplicationIdSchema.xml"" xmlns:ops=""x-schema:FDTOperationPhaseSchema.xml"">" & vbCrLf & _
-                                                        "<FDTFunctionCall func:functionId=""" & CFTD_FUNCID_PLACEHOLDER & """/>" & vbCrLf & _
+                                                        "<FDTFunctionCall func:functionId=""" & CFDT_FUNCID_PLACEHOLDER & """/>" & vbCrLf & _
                                                         "</FDT>"
 
     ''' <summary>
